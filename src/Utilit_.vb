@@ -24,12 +24,10 @@ Module Utilità
 
 #End Region
 
-    Public ReadOnly Property cella(ByVal row As Short, ByVal col As Short, ByVal sheet As DTG.Excel.ExcelWorksheet) As String
-        Get
-            ' Row and column count from 1, so cella(1, 1) reads Cells(0, 0).
-            Return CStr(sheet.Cells(row - 1, col - 1).Value)
-        End Get
-    End Property
+    Public Function get_cella(ByVal row As Short, ByVal col As Short, ByVal sheet As DTG.Excel.ExcelWorksheet) As String
+        ' Row and column count from 1, so get_cella(1, 1) reads Cells(0, 0).
+        Return CStr(sheet.Cells(row - 1, col - 1).Value)
+    End Function
 
     Public Sub settaScheda(ByVal no As Short, ByVal Wb As DTG.Excel.ExcelWorkbook, ByVal sheet As DTG.Excel.ExcelWorksheet)
         sheet = Wb.Worksheets(no)

@@ -1,0 +1,13 @@
+''' <summary>
+''' Start of the program. An argument 0, 1, 2 or 3 runs that archive-building step of
+''' AzioniComuniItalia and ends.
+''' </summary>
+Module Avvio
+    <STAThread()> _
+    Sub Main(ByVal argomenti() As String)
+        Select Case argomenti.Length
+            Case Is > 0
+                Dim passo As New AzioniComuniItalia(CShort(argomenti(0)))
+        End Select
+    End Sub
+End Module
