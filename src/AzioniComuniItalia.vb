@@ -2869,7 +2869,7 @@ Public Class AzioniComuniItalia
 
         ' Precomputes simplified names and their 3 to 9 character prefixes, so each archive name
         ' can be matched exactly or, failing that, by a prefix that occurs only once.
-        For conta = 1 To coordinate.Length
+        For conta = 1 To comuniTMP.Length - 1
             nomi(conta) = semplificaNome(comuniTMP(conta).località)
             If Not nomi(conta).Length < 3 Then nomi3(conta) = nomi(conta).Substring(0, 3)
             If Not nomi(conta).Length < 4 Then nomi4(conta) = nomi(conta).Substring(0, 4)
@@ -2880,7 +2880,7 @@ Public Class AzioniComuniItalia
             If Not nomi(conta).Length < 9 Then nomi9(conta) = nomi(conta).Substring(0, 9)
         Next
 
-        For conta = 1 To coordinate.Length
+        For conta = 1 To coordinate.Length - 1
             Dim nome As String = semplificaNome(coordinate(conta).località)
             ' In this loop, only an exact simplified-name match copies altitude and coordinates.
             Dim indice As Short = Array.IndexOf(nomi, nome)
