@@ -2,7 +2,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
 ''' <summary>
 ''' Aiuti dei test: la cartella Support accanto all'eseguibile, una sua copia temporanea, la
-''' lettura di un archivio e la chiusura dei messaggi modali.
+''' lettura di un archivio, i controlli della finestra e la chiusura dei messaggi modali.
 ''' </summary>
 Module Aiuti
     ReadOnly sep As Char = IO.Path.DirectorySeparatorChar
@@ -38,6 +38,30 @@ Module Aiuti
         Using flusso As New IO.FileStream(percorso, IO.FileMode.Open, IO.FileAccess.Read)
             Return New BinaryFormatter().Deserialize(flusso)
         End Using
+    End Function
+
+    ' Il controllo della finestra che porta quel nome.
+    Function Ctl(Of T As Control)(ByVal finestra As Form, ByVal nome As String) As T
+        Return CType(finestra.Controls.Find(nome, True)(0), T)
+    End Function
+
+    ' Solleva un evento che nessuna proprietà solleva, con il metodo protetto On... del controllo.
+    Sub Solleva(ByVal controllo As Control, ByVal metodo As String, ByVal argomenti As EventArgs)
+        controllo.GetType.GetMethod(metodo, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(controllo, {argomenti})
+    End Sub
+
+    ' Cerca il comune nella casella combinata (tre lettere e Invio) e sceglie il primo trovato.
+    Sub ScegliComune(ByVal finestra As Form, ByVal inizio As String)
+        Dim cmb As ComboBox = Ctl(Of ComboBox)(finestra, "cmb_comune")
+        cmb.Text = inizio
+        Solleva(cmb, "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))
+        cmb.SelectedIndex = 0
+        Solleva(cmb, "OnSelectionChangeCommitted", EventArgs.Empty)
+    End Sub
+
+    ' Le righe di una ListView come testo, una cella dopo l'altra.
+    Function Righe(ByVal lsv As ListView) As String()
+        Return lsv.Items.Cast(Of ListViewItem).Select(Function(r) String.Join(" ", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(c) c.Text))).ToArray
     End Function
 
     ' Esegue l'azione chiudendo ogni MessageBox che apre; restituisce quanti ne ha chiusi.
