@@ -370,89 +370,90 @@ Public Class AzioniComuniItalia
 
             With Me.QuadReticolo
                 ' Every grid parameter below is blended from the four corner nodes by the same
-                ' rule: each node's value times its p*_dist, summed and divided by DistTot. All 27
-                ' blends therefore share one set of weights.
-                DistTot = .p1_dist + .p2_dist + .p3_dist + .p4_dist
+                ' rule: each node's value divided by its p*_dist, summed and divided by DistTot, the
+                ' sum of the inverse distances, so the nearest node weighs most. All 27 blends
+                ' therefore share one set of weights.
+                DistTot = 1 / .p1_dist + 1 / .p2_dist + 1 / .p3_dist + 1 / .p4_dist
 
-                cp1 = .p1.ag30 * .p1_dist : cp2 = .p2.ag30 * .p2_dist : cp3 = .p3.ag30 * .p3_dist : cp4 = .p4.ag30 * .p4_dist
+                cp1 = .p1.ag30 / .p1_dist : cp2 = .p2.ag30 / .p2_dist : cp3 = .p3.ag30 / .p3_dist : cp4 = .p4.ag30 / .p4_dist
                 Dim ag30 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo30 * .p1_dist : cp2 = .p2.Fo30 * .p2_dist : cp3 = .p3.Fo30 * .p3_dist : cp4 = .p4.Fo30 * .p4_dist
+                cp1 = .p1.Fo30 / .p1_dist : cp2 = .p2.Fo30 / .p2_dist : cp3 = .p3.Fo30 / .p3_dist : cp4 = .p4.Fo30 / .p4_dist
                 Dim Fo30 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc30 * .p1_dist : cp2 = .p2.Tc30 * .p2_dist : cp3 = .p3.Tc30 * .p3_dist : cp4 = .p4.Tc30 * .p4_dist
+                cp1 = .p1.Tc30 / .p1_dist : cp2 = .p2.Tc30 / .p2_dist : cp3 = .p3.Tc30 / .p3_dist : cp4 = .p4.Tc30 / .p4_dist
                 Dim Tc30 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag50 * .p1_dist : cp2 = .p2.ag50 * .p2_dist : cp3 = .p3.ag50 * .p3_dist : cp4 = .p4.ag50 * .p4_dist
+                cp1 = .p1.ag50 / .p1_dist : cp2 = .p2.ag50 / .p2_dist : cp3 = .p3.ag50 / .p3_dist : cp4 = .p4.ag50 / .p4_dist
                 Dim ag50 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo50 * .p1_dist : cp2 = .p2.Fo50 * .p2_dist : cp3 = .p3.Fo50 * .p3_dist : cp4 = .p4.Fo50 * .p4_dist
+                cp1 = .p1.Fo50 / .p1_dist : cp2 = .p2.Fo50 / .p2_dist : cp3 = .p3.Fo50 / .p3_dist : cp4 = .p4.Fo50 / .p4_dist
                 Dim Fo50 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc50 * .p1_dist : cp2 = .p2.Tc50 * .p2_dist : cp3 = .p3.Tc50 * .p3_dist : cp4 = .p4.Tc50 * .p4_dist
+                cp1 = .p1.Tc50 / .p1_dist : cp2 = .p2.Tc50 / .p2_dist : cp3 = .p3.Tc50 / .p3_dist : cp4 = .p4.Tc50 / .p4_dist
                 Dim Tc50 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag72 * .p1_dist : cp2 = .p2.ag72 * .p2_dist : cp3 = .p3.ag72 * .p3_dist : cp4 = .p4.ag72 * .p4_dist
+                cp1 = .p1.ag72 / .p1_dist : cp2 = .p2.ag72 / .p2_dist : cp3 = .p3.ag72 / .p3_dist : cp4 = .p4.ag72 / .p4_dist
                 Dim ag72 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo72 * .p1_dist : cp2 = .p2.Fo72 * .p2_dist : cp3 = .p3.Fo72 * .p3_dist : cp4 = .p4.Fo72 * .p4_dist
+                cp1 = .p1.Fo72 / .p1_dist : cp2 = .p2.Fo72 / .p2_dist : cp3 = .p3.Fo72 / .p3_dist : cp4 = .p4.Fo72 / .p4_dist
                 Dim Fo72 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc72 * .p1_dist : cp2 = .p2.Tc72 * .p2_dist : cp3 = .p3.Tc72 * .p3_dist : cp4 = .p4.Tc72 * .p4_dist
+                cp1 = .p1.Tc72 / .p1_dist : cp2 = .p2.Tc72 / .p2_dist : cp3 = .p3.Tc72 / .p3_dist : cp4 = .p4.Tc72 / .p4_dist
                 Dim Tc72 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag101 * .p1_dist : cp2 = .p2.ag101 * .p2_dist : cp3 = .p3.ag101 * .p3_dist : cp4 = .p4.ag101 * .p4_dist
+                cp1 = .p1.ag101 / .p1_dist : cp2 = .p2.ag101 / .p2_dist : cp3 = .p3.ag101 / .p3_dist : cp4 = .p4.ag101 / .p4_dist
                 Dim ag101 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo101 * .p1_dist : cp2 = .p2.Fo101 * .p2_dist : cp3 = .p3.Fo101 * .p3_dist : cp4 = .p4.Fo101 * .p4_dist
+                cp1 = .p1.Fo101 / .p1_dist : cp2 = .p2.Fo101 / .p2_dist : cp3 = .p3.Fo101 / .p3_dist : cp4 = .p4.Fo101 / .p4_dist
                 Dim Fo101 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc101 * .p1_dist : cp2 = .p2.Tc101 * .p2_dist : cp3 = .p3.Tc101 * .p3_dist : cp4 = .p4.Tc101 * .p4_dist
+                cp1 = .p1.Tc101 / .p1_dist : cp2 = .p2.Tc101 / .p2_dist : cp3 = .p3.Tc101 / .p3_dist : cp4 = .p4.Tc101 / .p4_dist
                 Dim Tc101 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag140 * .p1_dist : cp2 = .p2.ag140 * .p2_dist : cp3 = .p3.ag140 * .p3_dist : cp4 = .p4.ag140 * .p4_dist
+                cp1 = .p1.ag140 / .p1_dist : cp2 = .p2.ag140 / .p2_dist : cp3 = .p3.ag140 / .p3_dist : cp4 = .p4.ag140 / .p4_dist
                 Dim ag140 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo140 * .p1_dist : cp2 = .p2.Fo140 * .p2_dist : cp3 = .p3.Fo140 * .p3_dist : cp4 = .p4.Fo140 * .p4_dist
+                cp1 = .p1.Fo140 / .p1_dist : cp2 = .p2.Fo140 / .p2_dist : cp3 = .p3.Fo140 / .p3_dist : cp4 = .p4.Fo140 / .p4_dist
                 Dim Fo140 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc140 * .p1_dist : cp2 = .p2.Tc140 * .p2_dist : cp3 = .p3.Tc140 * .p3_dist : cp4 = .p4.Tc140 * .p4_dist
+                cp1 = .p1.Tc140 / .p1_dist : cp2 = .p2.Tc140 / .p2_dist : cp3 = .p3.Tc140 / .p3_dist : cp4 = .p4.Tc140 / .p4_dist
                 Dim Tc140 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag201 * .p1_dist : cp2 = .p2.ag201 * .p2_dist : cp3 = .p3.ag201 * .p3_dist : cp4 = .p4.ag201 * .p4_dist
+                cp1 = .p1.ag201 / .p1_dist : cp2 = .p2.ag201 / .p2_dist : cp3 = .p3.ag201 / .p3_dist : cp4 = .p4.ag201 / .p4_dist
                 Dim ag201 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo201 * .p1_dist : cp2 = .p2.Fo201 * .p2_dist : cp3 = .p3.Fo201 * .p3_dist : cp4 = .p4.Fo201 * .p4_dist
+                cp1 = .p1.Fo201 / .p1_dist : cp2 = .p2.Fo201 / .p2_dist : cp3 = .p3.Fo201 / .p3_dist : cp4 = .p4.Fo201 / .p4_dist
                 Dim Fo201 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc201 * .p1_dist : cp2 = .p2.Tc201 * .p2_dist : cp3 = .p3.Tc201 * .p3_dist : cp4 = .p4.Tc201 * .p4_dist
+                cp1 = .p1.Tc201 / .p1_dist : cp2 = .p2.Tc201 / .p2_dist : cp3 = .p3.Tc201 / .p3_dist : cp4 = .p4.Tc201 / .p4_dist
                 Dim Tc201 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag475 * .p1_dist : cp2 = .p2.ag475 * .p2_dist : cp3 = .p3.ag475 * .p3_dist : cp4 = .p4.ag475 * .p4_dist
+                cp1 = .p1.ag475 / .p1_dist : cp2 = .p2.ag475 / .p2_dist : cp3 = .p3.ag475 / .p3_dist : cp4 = .p4.ag475 / .p4_dist
                 Dim ag475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo475 * .p1_dist : cp2 = .p2.Fo475 * .p2_dist : cp3 = .p3.Fo475 * .p3_dist : cp4 = .p4.Fo475 * .p4_dist
+                cp1 = .p1.Fo475 / .p1_dist : cp2 = .p2.Fo475 / .p2_dist : cp3 = .p3.Fo475 / .p3_dist : cp4 = .p4.Fo475 / .p4_dist
                 Dim Fo475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc475 * .p1_dist : cp2 = .p2.Tc475 * .p2_dist : cp3 = .p3.Tc475 * .p3_dist : cp4 = .p4.Tc475 * .p4_dist
+                cp1 = .p1.Tc475 / .p1_dist : cp2 = .p2.Tc475 / .p2_dist : cp3 = .p3.Tc475 / .p3_dist : cp4 = .p4.Tc475 / .p4_dist
                 Dim Tc475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag975 * .p1_dist : cp2 = .p2.ag975 * .p2_dist : cp3 = .p3.ag975 * .p3_dist : cp4 = .p4.ag975 * .p4_dist
+                cp1 = .p1.ag975 / .p1_dist : cp2 = .p2.ag975 / .p2_dist : cp3 = .p3.ag975 / .p3_dist : cp4 = .p4.ag975 / .p4_dist
                 Dim ag975 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo975 * .p1_dist : cp2 = .p2.Fo975 * .p2_dist : cp3 = .p3.Fo975 * .p3_dist : cp4 = .p4.Fo975 * .p4_dist
+                cp1 = .p1.Fo975 / .p1_dist : cp2 = .p2.Fo975 / .p2_dist : cp3 = .p3.Fo975 / .p3_dist : cp4 = .p4.Fo975 / .p4_dist
                 Dim Fo975 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc975 * .p1_dist : cp2 = .p2.Tc975 * .p2_dist : cp3 = .p3.Tc975 * .p3_dist : cp4 = .p4.Tc975 * .p4_dist
+                cp1 = .p1.Tc975 / .p1_dist : cp2 = .p2.Tc975 / .p2_dist : cp3 = .p3.Tc975 / .p3_dist : cp4 = .p4.Tc975 / .p4_dist
                 Dim Tc975 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.ag2475 * .p1_dist : cp2 = .p2.ag2475 * .p2_dist : cp3 = .p3.ag2475 * .p3_dist : cp4 = .p4.ag2475 * .p4_dist
+                cp1 = .p1.ag2475 / .p1_dist : cp2 = .p2.ag2475 / .p2_dist : cp3 = .p3.ag2475 / .p3_dist : cp4 = .p4.ag2475 / .p4_dist
                 Dim ag2475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Fo2475 * .p1_dist : cp2 = .p2.Fo2475 * .p2_dist : cp3 = .p3.Fo2475 * .p3_dist : cp4 = .p4.Fo2475 * .p4_dist
+                cp1 = .p1.Fo2475 / .p1_dist : cp2 = .p2.Fo2475 / .p2_dist : cp3 = .p3.Fo2475 / .p3_dist : cp4 = .p4.Fo2475 / .p4_dist
                 Dim Fo2475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
-                cp1 = .p1.Tc2475 * .p1_dist : cp2 = .p2.Tc2475 * .p2_dist : cp3 = .p3.Tc2475 * .p3_dist : cp4 = .p4.Tc2475 * .p4_dist
+                cp1 = .p1.Tc2475 / .p1_dist : cp2 = .p2.Tc2475 / .p2_dist : cp3 = .p3.Tc2475 / .p3_dist : cp4 = .p4.Tc2475 / .p4_dist
                 Dim Tc2475 As Single = (cp1 + cp2 + cp3 + cp4) / DistTot
 
                 ' Picks the grid return periods that bracket TrSLO. Case ranges share their
@@ -1046,7 +1047,7 @@ Public Class AzioniComuniItalia
 
         With QuadReticolo
             ' Each corner keeps a copy of its grid record together with its distance in
-            ' kilometres, which CalcolaParametriSisma uses as the weight.
+            ' kilometres, whose inverse CalcolaParametriSisma uses as the weight.
             .p1 = pericolosità(.p1_index) : .p1_dist = DistanzaFra2PuntiTerrestri(latid, longit, .p1.latitudine, .p1.longitudine)
             .p2 = pericolosità(.p2_index) : .p2_dist = DistanzaFra2PuntiTerrestri(latid, longit, .p2.latitudine, .p2.longitudine)
             .p3 = pericolosità(.p3_index) : .p3_dist = DistanzaFra2PuntiTerrestri(latid, longit, .p3.latitudine, .p3.longitudine)

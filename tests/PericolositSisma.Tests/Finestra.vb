@@ -122,6 +122,25 @@ Public Class Finestra
     End Sub
 
     <Fact>
+    Public Sub un_punto_accanto_a_un_nodo_ne_prende_i_valori()
+        Using finestra As New FinestraPrincipale
+            ' Tipo 2 e Classe II: lo SLV ha periodo di ritorno 475.
+            Scegli(finestra, "cmb_tipoCostruzione", 1)
+            Scegli(finestra, "cmb_classeEdificio", 1)
+            Scrivi(finestra, "txt_Longitudine", "12.5002")
+            Scrivi(finestra, "txt_latitudine", "41.9002")
+            Spunta(finestra, "chk_coordinate")
+            With finestra.Azioni.QuadReticolo
+                ' Il nodo a sud-ovest, a 30 m; gli altri a più di 4 km.
+                Assert.Equal("10036", .p1.id)
+                Assert.InRange(.punto.ag_SLV, .p1.ag475 / 10 - 0.002, .p1.ag475 / 10 + 0.002)
+                Assert.InRange(.punto.Fo_SLV, .p1.Fo475 - 0.005, .p1.Fo475 + 0.005)
+                Assert.InRange(.punto.Tcò_SLV, .p1.Tc475 - 0.002, .p1.Tc475 + 0.002)
+            End With
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub suolo_topografia_q_e_spostamento_danno_lo_spettro()
         Using finestra As New FinestraPrincipale
             ' Suolo A: S = 1, Tc = Tc*; T1 = 2 * √0.01 = 0.2 cade sul plateau, dove Se = ag * Fo / q.
