@@ -118,6 +118,9 @@ Public Class Finestra
             Scrivi(finestra, "txt_latitudine", "41.88")
             Solleva(Ctl(Of TextBox)(finestra, "txt_latitudine"), "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))
             Assert.Equal("10033-> 12.500 - 41.850", Testo(finestra, "lbl_puntoReticolo1"))
+            Scrivi(finestra, "txt_Longitudine", "12.48")
+            Solleva(Ctl(Of TextBox)(finestra, "txt_Longitudine"), "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))
+            Assert.Equal("10032-> 12.450 - 41.850", Testo(finestra, "lbl_puntoReticolo1"))
         End Using
     End Sub
 
@@ -143,15 +146,18 @@ Public Class Finestra
     <Fact>
     Public Sub suolo_topografia_q_e_spostamento_danno_lo_spettro()
         Using finestra As New FinestraPrincipale
-            ' Suolo A: S = 1, Tc = Tc*; T1 = 2 * √0.01 = 0.2 cade sul plateau, dove Se = ag * Fo / q.
+            ' Suolo A e T2: S = 1.2, Tc = Tc*; T1 = 2 * √0.01 = 0.2 cade sul plateau, dove
+            ' Se = ag * S * Fo / q.
             SismaRoma(finestra, 0, "2", "0.01")
+            Scegli(finestra, "cmb_catTopog", 1)
             Dim spettro() As String = Righe(Ctl(Of ListView)(finestra, "lsv_parametriSisma1"))
             Assert.Equal(4, spettro.Length)
             Assert.StartsWith("0.200 ", spettro(2).Replace(","c, "."c))
+            Assert.Contains(" 1.200 1.200 ", spettro(2).Replace(","c, "."c))
             Dim slv() As String = Righe(Ctl(Of ListView)(finestra, "lsv_parametriSisma"))(2).Replace(","c, "."c).Split(" "c)
-            Dim azioni As AzioniComuniItalia = CType(finestra, FinestraPrincipale).Azioni
-            Assert.Equal(Val(slv(2)) * Val(slv(3)) / 2, azioni(AzioniComuniItalia.stato.SLV), 4)
-            Assert.Equal(Val(slv(2)) * Val(slv(3)), azioni.Se_q1(AzioniComuniItalia.stato.SLV), 4)
+            Dim azioni As AzioniComuniItalia = finestra.Azioni
+            Assert.Equal(Val(slv(2)) * 1.2 * Val(slv(3)) / 2, azioni(AzioniComuniItalia.stato.SLV), 4)
+            Assert.Equal(Val(slv(2)) * 1.2 * Val(slv(3)), azioni.Se_q1(AzioniComuniItalia.stato.SLV), 4)
         End Using
     End Sub
 
@@ -165,6 +171,10 @@ Public Class Finestra
             Assert.Equal("27.00", Testo(finestra, "lbl_velocitaRif"))
             Assert.Equal("456", Testo(finestra, "lbl_pressioneCinetica"))
             Assert.Equal("98", Testo(finestra, "lbl_pressioneFinale"))
+            ' Tr 10: cr = 0.903, qb = 372.
+            Spunta(finestra, "rdb_vento_Pritorno10")
+            Assert.Equal("372", Testo(finestra, "lbl_pressioneCinetica"))
+            Assert.Equal("79", Testo(finestra, "lbl_pressioneFinale"))
         End Using
     End Sub
 
@@ -182,6 +192,8 @@ Public Class Finestra
             NeveRoma(finestra)
             Assert.Equal("106", Testo(finestra, "lbl_qsk"))
             Assert.Equal("42", Testo(finestra, "lbl_qneve"))
+            Scrivi(finestra, "txt_altitudine", "1000")
+            Assert.Equal("271", Testo(finestra, "lbl_qsk"))
         End Using
     End Sub
 
@@ -235,20 +247,18 @@ Public Class Finestra
     End Sub
 
     <Fact>
-    Public Sub lo_spettro_segue_i_quattro_tratti_del_periodo()
+    Public Sub lo_spettro_segue_i_tratti_del_periodo_fuori_dal_plateau()
         Using finestra As New FinestraPrincipale
             SismaRoma(finestra, 0, "2", "0.01")
             Dim azioni As AzioniComuniItalia = finestra.Azioni
             With azioni.QuadReticolo.punto
                 Dim plateau As Double = .ag_SLV * .S_SLV * .Fo_SLV / 2
-                ' T1 prima di Tb, sul plateau, tra Tc e Td, oltre Td.
-                For Each T1 As Double In {0.05, 0.2, 1, 3}
+                ' T1 prima di Tb, tra Tc e Td, oltre Td; il plateau è nel test dello spettro.
+                For Each T1 As Double In {0.05, 1, 3}
                     Dim atteso As Double
                     Select Case T1
                         Case 0.05
                             atteso = .ag_SLV * .S_SLV * (T1 / .Tb_SLV * .Fo_SLV / 2 + (1 - T1 / .Tb_SLV))
-                        Case 0.2
-                            atteso = plateau
                         Case 1
                             atteso = plateau * .Tc_SLV / T1
                         Case 3
