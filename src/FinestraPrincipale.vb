@@ -59,7 +59,7 @@ Public Class FinestraPrincipale
         For n As Integer = 1 To 6
             rdb_categoria.Add(Aggiungi(New RadioButton With {.Text = n.ToString}, "rdb_" & n, categorie, "", 15 + 90 * ((n - 1) \ 3), 20 + 28 * ((n - 1) Mod 3), 80))
         Next
-        Risultato("lbl_velocitaRif", vento, "Velocità di riferimento vb [m/s]", 570, 220)
+        Risultato("lbl_velocitaRif", vento, "Velocità rif. vb [m/s]", 570, 220)
         Risultato("lbl_pressioneCinetica", vento, "Pressione cinetica qb [N/m²]", 570, 248)
         Risultato("lbl_pressioneFinale", vento, "Pressione del vento p [daN/m²]", 570, 276)
         Dim coefficienti As New List(Of TextBox) From {
