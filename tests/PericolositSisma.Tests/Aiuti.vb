@@ -1,5 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
-
 ''' <summary>
 ''' Aiuti dei test: la cartella Support accanto all'eseguibile, una sua copia temporanea, la
 ''' lettura di un archivio, i controlli della finestra e la chiusura dei messaggi modali.
@@ -36,7 +34,7 @@ Module Aiuti
 
     Function LeggiArchivio(ByVal percorso As String) As Object
         Using flusso As New IO.FileStream(percorso, IO.FileMode.Open, IO.FileAccess.Read)
-            Return New BinaryFormatter().Deserialize(flusso)
+            Return New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(flusso)
         End Using
     End Function
 
