@@ -7,6 +7,17 @@ Public Class Archivi
         Return archivio.First(Function(c) c.località = nome)
     End Function
 
+    ' salvaPericolosità e salvaCoordinate leggono e scrivono nella cartella di lavoro.
+    Private Shared Sub NellaCartella(ByVal cartella As String, ByVal azione As Action)
+        Dim prima As String = Environment.CurrentDirectory
+        Try
+            Environment.CurrentDirectory = cartella
+            azione()
+        Finally
+            Environment.CurrentDirectory = prima
+        End Try
+    End Sub
+
     <Fact>
     Public Sub fase_0_costruisce_l_archivio_dai_fogli_storici()
         Dim importa As AzioniComuniItalia = ImportatoreSuCopia()
@@ -43,14 +54,8 @@ Public Class Archivi
     <Fact>
     Public Sub salvaPericolosità_legge_la_griglia_da_Tabella_csv()
         Dim cartella As String = CopiaSupporto()
-        Dim prima As String = Environment.CurrentDirectory
         Dim griglia As New AzioniComuniItalia(-1S)
-        Try
-            Environment.CurrentDirectory = cartella
-            griglia.salvaPericolosità()
-        Finally
-            Environment.CurrentDirectory = prima
-        End Try
+        NellaCartella(cartella, Sub() griglia.salvaPericolosità())
         Dim righe() As String = IO.File.ReadAllLines(cartella & "Tabella.csv")
         Assert.Equal(righe.Length + 1, griglia.pericolosità.Length)
         Dim campi() As String = righe(0).Split(","c)
@@ -67,16 +72,12 @@ Public Class Archivi
     <Fact>
     Public Sub salvaCoordinate_e_ApriFileCoordinate_restituiscono_comuni_csv()
         Dim cartella As String = CopiaSupporto()
-        Dim prima As String = Environment.CurrentDirectory
         Dim letto As New AzioniComuniItalia(-1S)
-        Try
-            Environment.CurrentDirectory = cartella
-            IO.File.WriteAllText("comuni.csv", "Roma,12.4828,41.8931" & vbLf & "Milano,9.19,45.4669" & vbLf)
-            Call New AzioniComuniItalia(-1S).salvaCoordinate()
-            letto.ApriFileCoordinate()
-        Finally
-            Environment.CurrentDirectory = prima
-        End Try
+        IO.File.WriteAllText(cartella & "comuni.csv", "Roma,12.4828,41.8931" & vbLf & "Milano,9.19,45.4669" & vbLf)
+        NellaCartella(cartella, Sub()
+                                    Call New AzioniComuniItalia(-1S).salvaCoordinate()
+                                    letto.ApriFileCoordinate()
+                                End Sub)
         Assert.Equal(3, letto.coordinate.Length)
         With letto.coordinate(2)
             Assert.Equal("Milano", .località)

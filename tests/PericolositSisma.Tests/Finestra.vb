@@ -16,8 +16,10 @@ Public Class Finestra
         Ctl(Of Control)(finestra, nome).Text = valore
     End Sub
 
+    ' CheckBox o RadioButton: Checked per associazione tardiva.
     Private Shared Sub Spunta(ByVal finestra As Form, ByVal nome As String)
-        Ctl(Of Control)(finestra, nome).GetType.GetProperty("Checked").SetValue(Ctl(Of Control)(finestra, nome), True)
+        Dim casella As Object = Ctl(Of Control)(finestra, nome)
+        casella.Checked = True
     End Sub
 
     ' Roma, Tipo 2, Classe II, suolo e topografia, q e spostamento, come farebbe l'utente.
