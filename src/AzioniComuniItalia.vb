@@ -1093,7 +1093,7 @@ Public Class AzioniComuniItalia
         QuadReticolo.TextComune = cmb_comune.Text
         Dim i As Integer
         i = cmb_comune.SelectedIndex + 1
-        If i >= 0 Then
+        If i > 0 Then
             With Me.comunisel(i)
                 lbl_longitudine.Text = .longitudine
                 lbl_latitudine.Text = .latitudine
@@ -1182,7 +1182,7 @@ Public Class AzioniComuniItalia
             i = indiceComune
         End If
 
-        If i >= 0 Then
+        If i > 0 Then
             With Me.comunisel(i)
                 lbl_longitudine.Text = .longitudine
                 lbl_latitudine.Text = .latitudine

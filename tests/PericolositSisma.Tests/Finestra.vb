@@ -80,6 +80,13 @@ Public Class Finestra
             Assert.Equal("(Roma)", Testo(finestra, "lbl_Provincia"))
             Assert.Equal("20", Testo(finestra, "lbl_Altitudine"))
             Assert.Equal("Zona III", Testo(finestra, "lbl_zonaNeve"))
+            ' Una nuova ricerca svuota la scelta: una conferma senza selezione non cambia il comune.
+            Dim cmb As ComboBox = Ctl(Of ComboBox)(finestra, "cmb_comune")
+            cmb.Text = "Mil"
+            Solleva(cmb, "OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Enter)))
+            Solleva(cmb, "OnSelectionChangeCommitted", EventArgs.Empty)
+            Assert.StartsWith("41.893", Testo(finestra, "lbl_latitudine"))
+            Assert.Equal("Lazio", Testo(finestra, "lbl_Regione"))
         End Using
     End Sub
 
@@ -104,6 +111,12 @@ Public Class Finestra
                 Assert.Equal(Testo(confronto, nome), Testo(finestra, nome))
             Next
             Assert.Equal(Righe(Ctl(Of ListView)(confronto, "lsv_parametriSisma")), Righe(Ctl(Of ListView)(finestra, "lsv_parametriSisma")))
+            ' Il tasto seguente rifà l'elenco senza selezione: un clic nel vuoto non cambia il comune.
+            Solleva(txt, "OnKeyPress", New KeyPressEventArgs("x"c))
+            Assert.Equal(-1, lsb.SelectedIndex)
+            Solleva(lsb, "OnClick", EventArgs.Empty)
+            Assert.Equal("Roma(RM)", txt.Text)
+            Assert.Equal(Testo(confronto, "lbl_latitudine"), Testo(finestra, "lbl_latitudine"))
         End Using
     End Sub
 
