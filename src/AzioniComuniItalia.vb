@@ -1297,17 +1297,20 @@ Public Class AzioniComuniItalia
     End Sub
     ''' <summary>
     ''' Live search for the text box. The pressed character is not yet part of Text, so it is
-    ''' appended before matching and counted in the length test. From three characters on, the list
-    ''' box shows every municipality whose name starts with that text, compared in upper case, and
-    ''' comunisel is rebuilt in parallel; shorter input hides the list.
+    ''' appended before matching and counted in the length test; Backspace takes the last one off
+    ''' instead. From three characters on, the list box shows every municipality whose name starts
+    ''' with that text, compared in upper case, and comunisel is rebuilt in parallel; shorter input
+    ''' hides the list.
     ''' </summary>
     Public Sub Azioni_KeyTXT(ByVal car As Char)
 
-        If txt_comune.Text.Length + 1 >= 3 Then
+        Dim testo As String = txt_comune.Text & car
+        If car = ChrW(Keys.Back) Then testo = Left(txt_comune.Text, Math.Max(txt_comune.Text.Length - 1, 0))
+        If testo.Length >= 3 Then
             lsb_comune.Visible = True
             lsb_comune.Items.Clear()
             Dim nomeComune As String
-            nomeComune = UCase(txt_comune.Text & car)
+            nomeComune = UCase(testo)
             Dim Str_min As String
             Dim conta As Single
             ReDim comunisel(0)
