@@ -2190,14 +2190,6 @@ Public Class AzioniComuniItalia
                             End Select
                     End Select
                     Select Case .ClasseRugosità
-                        Case ClRugosità.C
-                            Select Case .categoria
-                                Case 1, 2
-                                    .esposizione = ClCategoria.X
-                                    MessageBox.Show("categoria non prevista")
-                                Case 3
-                                    .esposizione = ClCategoria.III
-                            End Select
                         Case ClRugosità.D
                             Select Case .categoria
                                 Case 1, 2

@@ -316,6 +316,16 @@ Public Class Finestra
             Assert.Equal(AzioniComuniItalia.ClCategoria.X, finestra.Azioni.vento.esposizione)
             Assert.Equal(pressione, Testo(finestra, "lbl_pressioneFinale"))
         End Using
+        Using punto As New FinestraPrincipale
+            ' Un punto proprio senza comune non ha regione: zona 9, dove C con la categoria 2 è I.
+            Scrivi(punto, "txt_Longitudine", "12.53")
+            Scrivi(punto, "txt_latitudine", "41.93")
+            Spunta(punto, "chk_coordinate")
+            Assert.Equal(9S, punto.Azioni.vento.zona)
+            Spunta(punto, "rdb_2")
+            Assert.Equal(0, ChiudiMessaggi(Sub() Scegli(punto, "cmb_Rugosità", 2)))
+            Assert.Equal(AzioniComuniItalia.ClCategoria.I, punto.Azioni.vento.esposizione)
+        End Using
     End Sub
 
 End Class
