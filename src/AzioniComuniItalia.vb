@@ -241,9 +241,11 @@ Public Class AzioniComuniItalia
         lbl_distReticolo3 = Ctr(16)
         lbl_distReticolo4 = Ctr(17)
         ' ComboBox.SelectedIndex is -1 when nothing is selected, so these start negative and
-        ' statoSisma reports incomplete input until azioni_suolo stores real selections.
+        ' statoSisma, statoVento and statoNeve report incomplete input until real selections.
         QuadReticolo.IndexTipoSuolo = cmb_TipoSuolo.SelectedIndex
         QuadReticolo.IndexCatTopog = cmb_catTopog.SelectedIndex
+        QuadReticolo.IndexTipoCostruzione = cmb_tipoCostruzione.SelectedIndex
+        QuadReticolo.IndexClasseEdificio = cmb_classeEdificio.SelectedIndex
         lsv_parametriSisma = Ctr(18)
         lsv_parametriSisma1 = Ctr(19)
         lbl_VN = Ctr(20)
@@ -260,6 +262,7 @@ Public Class AzioniComuniItalia
         lbl_Provincia = Ctr(24)
         lbl_Altitudine = Ctr(25)
         cmb_Rugosità = Ctr(26)
+        vento.index_rugosità = cmb_Rugosità.SelectedIndex
         lbl_rugosità = Ctr(27)
         Pbx_categoria = Ctr(28)
         rdb_1 = Ctr(29)
@@ -277,6 +280,7 @@ Public Class AzioniComuniItalia
 
         'NEVE
         cmb_Cesposizione = Ctr(41)
+        Neve.indexEsposizione = cmb_Cesposizione.SelectedIndex
         lbl_Cesposizione = Ctr(42)
         txt_ang = Ctr(43)
         lbl_qsk = Ctr(44)
