@@ -29,7 +29,7 @@ Module Utilità
         Return CStr(sheet.Cells(row - 1, col - 1).Value)
     End Function
 
-    Public Sub settaScheda(ByVal no As Short, ByVal Wb As DTG.Excel.ExcelWorkbook, ByVal sheet As DTG.Excel.ExcelWorksheet)
+    Public Sub settaScheda(ByVal no As Short, ByVal Wb As DTG.Excel.ExcelWorkbook, ByRef sheet As DTG.Excel.ExcelWorksheet)
         sheet = Wb.Worksheets(no)
     End Sub
 

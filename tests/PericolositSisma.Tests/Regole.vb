@@ -1,7 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The rules the import steps rest on: number text, simplified names and great-circle distance.
+''' The rules the import steps rest on: number text, simplified names, great-circle distance and
+''' the choice of a sheet.
 ''' </summary>
 Public Class Regole
 
@@ -24,6 +25,14 @@ Public Class Regole
     Public Sub DistanzaFra2PuntiTerrestri_un_grado_di_latitudine_vale_111_km()
         Dim calcolo As New AzioniComuniItalia(-1S)
         Assert.InRange(calcolo.DistanzaFra2PuntiTerrestri(41, 12, 42, 12), 111.0F, 111.4F)
+    End Sub
+
+    <Fact>
+    Public Sub settaScheda_passa_al_foglio_scelto()
+        Dim libro As DTG.Excel.ExcelWorkbook = DTG.Excel.ExcelWorkbook.ReadXLS(IO.Path.Combine(CartellaSupporto(), "Comuni.xls"))
+        Dim foglio As DTG.Excel.ExcelWorksheet = libro.Worksheets(0)
+        settaScheda(1, libro, foglio)
+        Assert.Same(libro.Worksheets(1), foglio)
     End Sub
 
 End Class
