@@ -1920,6 +1920,8 @@ Public Class AzioniComuniItalia
                     .zona = 9 : .Vb0 = 31 : .A0 = 500 : .Ks = 0.32
             End Select
 
+            ' The previous picture keeps its file open until it is disposed.
+            Dim vecchiaImmagine As Image = Pbx_categoria.Image
             Select Case .zona
                 Case 1 To 5
                     ' The picture file is read from Dir_supporto, which the UI constructor sets to
@@ -1968,6 +1970,7 @@ Public Class AzioniComuniItalia
                     rdb_2.Checked = False
 
             End Select
+            If vecchiaImmagine IsNot Nothing Then vecchiaImmagine.Dispose()
         End With
 
     End Sub
@@ -2561,6 +2564,7 @@ Public Class AzioniComuniItalia
 
             End With
         Loop
+        readCavi.Close()
 
         ' Both outputs go to the current working directory, not to Dir_risorse.
         Dim S As New FileStream("Pericolosità.VLW", FileMode.Create)
@@ -2574,8 +2578,6 @@ Public Class AzioniComuniItalia
         bf_soap.Serialize(S_soap, pericolosità)
         S_soap.Close()
 
-
-        Stop
     End Sub
 
     ''' <summary>
@@ -2617,6 +2619,7 @@ Public Class AzioniComuniItalia
             coordinate(nriga).latitudine = TxtToSng(currVar.Substring((p + 1), currVar.Length - 1 - p))
 
         Loop
+        readCavi.Close()
 
         Dim S As New FileStream("Coordinate.VLW", FileMode.Create)
         Dim BF As New BinaryFormatter
@@ -3231,8 +3234,6 @@ Public Class AzioniComuniItalia
             SW2.WriteLine(ComuniMancanti(i))
         Next
         SW2.Close()
-
-        Stop
 
         Dim SW4 As New FileStream(Dir_supporto & "Coordinate assemblate 2018.VLW", FileMode.Create)
         Dim BF1 As New BinaryFormatter
