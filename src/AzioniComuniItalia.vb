@@ -241,7 +241,7 @@ Public Class AzioniComuniItalia
         lbl_distReticolo3 = Ctr(16)
         lbl_distReticolo4 = Ctr(17)
         ' ComboBox.SelectedIndex is -1 when nothing is selected, so these start negative and
-        ' statoSisma, statoVento and statoNeve report incomplete input until real selections.
+        ' statoSisma, statoVento and statoNeve report incomplete input until the user chooses.
         QuadReticolo.IndexTipoSuolo = cmb_TipoSuolo.SelectedIndex
         QuadReticolo.IndexCatTopog = cmb_catTopog.SelectedIndex
         QuadReticolo.IndexTipoCostruzione = cmb_tipoCostruzione.SelectedIndex
