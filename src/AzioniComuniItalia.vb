@@ -3097,12 +3097,11 @@ Public Class AzioniComuniItalia
     ''' </summary>
     Public Sub caricaArchivio2()
 
-        '1 CARICARE FILE Italy_cities
-        Dim Italy_cities As String = "Comuni.xls"
+        Dim nomeComuni As String = "Comuni.xls"
 
         DTG.Excel.ExcelWorkbook.SetLicenseCode("YOUR-DTG-EXCEL-LICENSE-CODE")
-        Dim city As DTG.Excel.ExcelWorkbook = DTG.Excel.ExcelWorkbook.ReadXLS(Dir_dati & Italy_cities)
-        Dim Worksheetcities As DTG.Excel.ExcelWorksheet = city.Worksheets(1)
+        Dim excel As DTG.Excel.ExcelWorkbook = DTG.Excel.ExcelWorkbook.ReadXLS(Dir_dati & nomeComuni)
+        Dim Worksheetcomuni As DTG.Excel.ExcelWorksheet = excel.Worksheets(1)
         Dim NomeColIstat As Short = 1
         Dim colDg As Short = 4
         Dim colDm As Short = 5
@@ -3111,7 +3110,7 @@ Public Class AzioniComuniItalia
         Dim colLm As Short = 8
         Dim colLs As Short = 9
         Dim colAlt As Short = 10
-        Dim NomeCollocomune As String = 15
+        Dim NomeCollocomune As Short = 15
 
         Dim rigainizio As Short = 1
         Dim flag As Boolean = False
@@ -3121,15 +3120,15 @@ Public Class AzioniComuniItalia
         While Not flag
             conta = conta + 1
             righe = rigainizio + conta - 1
-            Dim chiave As Short = get_cella(righe, NomeColIstat, Worksheetcities)
+            Dim chiave As Short = get_cella(righe, NomeColIstat, Worksheetcomuni)
 
             If chiave > 0 Then
                 ReDim Preserve comuniTMP(conta)
                 With comuniTMP(conta)
-                    .località = (get_cella(righe, NomeCollocomune, Worksheetcities))
-                    .altitudine = TxtToSng(get_cella(righe, colAlt, Worksheetcities))
-                    .latitudine = TxtToSng(get_cella(righe, colDg, Worksheetcities)) + TxtToSng(get_cella(righe, colDm, Worksheetcities)) / 60 + TxtToSng(get_cella(righe, colDs, Worksheetcities)) / 3600
-                    .longitudine = TxtToSng(get_cella(righe, colLg, Worksheetcities)) + TxtToSng(get_cella(righe, colLm, Worksheetcities)) / 60 + TxtToSng(get_cella(righe, colLs, Worksheetcities)) / 3600
+                    .località = (get_cella(righe, NomeCollocomune, Worksheetcomuni))
+                    .altitudine = TxtToSng(get_cella(righe, colAlt, Worksheetcomuni))
+                    .latitudine = TxtToSng(get_cella(righe, colDg, Worksheetcomuni)) + TxtToSng(get_cella(righe, colDm, Worksheetcomuni)) / 60 + TxtToSng(get_cella(righe, colDs, Worksheetcomuni)) / 3600
+                    .longitudine = TxtToSng(get_cella(righe, colLg, Worksheetcomuni)) + TxtToSng(get_cella(righe, colLm, Worksheetcomuni)) / 60 + TxtToSng(get_cella(righe, colLs, Worksheetcomuni)) / 3600
                 End With
 
             Else
@@ -3137,7 +3136,7 @@ Public Class AzioniComuniItalia
             End If
         End While
 
-        city = Nothing
+        excel = Nothing
 
         Dim SW3 As New FileStream(Dir_dati & "Coordinate assemblate 2018 2° step.VLW", FileMode.Create)
         Dim BF1 As New BinaryFormatter
