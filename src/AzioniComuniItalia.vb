@@ -1517,17 +1517,17 @@ Public Class AzioniComuniItalia
     ''' returns no value.
     ''' </summary>
     Public Function TornaProvincia(ByVal siglaProv As String, ByVal province() As fileProvincies) As String
-        Dim regione As Short = -1
+        Dim posizione As Short = -1
         For i As Integer = 1 To province.Length - 1
             If siglaProv = province(i).siglaProvincia Then
-                regione = i
+                posizione = i
                 Exit For
             End If
         Next
-        If regione = -1 Then
+        If posizione = -1 Then
             MessageBox.Show("provincia non trovata")
         Else
-            Return regione
+            Return posizione
         End If
     End Function
 
@@ -2690,12 +2690,12 @@ Public Class AzioniComuniItalia
         Dim sglresultRadiantiD As Single
         sglresultRadiantiD = longB * Math.PI / 180
 
-        Dim dblDistance As Single
-        dblDistance = raggioTerra * Math.Acos(Math.Sin(sglresultRadiantiA) * Math.Sin(sglresultRadiantiC) +
+        Dim sglDistance As Single
+        sglDistance = raggioTerra * Math.Acos(Math.Sin(sglresultRadiantiA) * Math.Sin(sglresultRadiantiC) +
               Math.Cos(sglresultRadiantiA) * Math.Cos(sglresultRadiantiC) *
               Math.Cos(sglresultRadiantiB - sglresultRadiantiD))
 
-        Return dblDistance
+        Return sglDistance
 
     End Function
 #End Region
@@ -3036,21 +3036,20 @@ Public Class AzioniComuniItalia
         rigainizio = 2
         flag = False
         conta = 0
-        Dim istat As String
+        Dim sigla As String
 
 
         While Not flag
 
             conta = conta + 1
             cnt_comune = rigainizio + conta - 1
-            ' Here istat holds the province initials; the province table ends at the first row
-            ' with empty initials.
-            istat = get_cella(cnt_comune, NomeColSigla, WorksheetProvinces)
-            If Not istat = "" Then
+            ' The province table ends at the first row with empty initials.
+            sigla = get_cella(cnt_comune, NomeColSigla, WorksheetProvinces)
+            If Not sigla = "" Then
                 ReDim Preserve province(conta)
                 With province(conta)
                     .CodReg = TxtToSng(get_cella(cnt_comune, NomeColCodReg, WorksheetProvinces))
-                    .siglaProvincia = istat
+                    .siglaProvincia = sigla
                     .provincia = get_cella(cnt_comune, NomeColNome, WorksheetProvinces)
                 End With
             Else
