@@ -730,7 +730,6 @@ Public Class AzioniComuniItalia
                         e = QuadReticolo.punto.S_SLO
                         ag = QuadReticolo.punto.ag_SLO
                         Fo = QuadReticolo.punto.Fo_SLO
-                        ag = QuadReticolo.punto.ag_SLO
                     Case 2
                         b = QuadReticolo.punto.Tb_SLD
                         c = QuadReticolo.punto.Tc_SLD
@@ -738,7 +737,6 @@ Public Class AzioniComuniItalia
                         e = QuadReticolo.punto.S_SLD
                         ag = QuadReticolo.punto.ag_SLD
                         Fo = QuadReticolo.punto.Fo_SLD
-                        ag = QuadReticolo.punto.ag_SLD
                     Case 3
                         b = QuadReticolo.punto.Tb_SLV
                         c = QuadReticolo.punto.Tc_SLV
@@ -746,7 +744,6 @@ Public Class AzioniComuniItalia
                         e = QuadReticolo.punto.S_SLV
                         ag = QuadReticolo.punto.ag_SLV
                         Fo = QuadReticolo.punto.Fo_SLV
-                        ag = QuadReticolo.punto.ag_SLV
                     Case 4
                         b = QuadReticolo.punto.Tb_SLC
                         c = QuadReticolo.punto.Tc_SLC
@@ -754,7 +751,6 @@ Public Class AzioniComuniItalia
                         e = QuadReticolo.punto.S_SLC
                         ag = QuadReticolo.punto.ag_SLC
                         Fo = QuadReticolo.punto.Fo_SLC
-                        ag = QuadReticolo.punto.ag_SLC
                 End Select
                 ' The branch depends on where T1 falls among Tb, Tc and Td; shared endpoints go to
                 ' the earlier branch, which gives the same value there. With ni = 1 and T1 = 0 the
@@ -894,11 +890,8 @@ Public Class AzioniComuniItalia
         Dim nCol As Short = s_f.Length - 1
         Dim i As Short
         Dim itm As ListViewItem
-        Dim s_it(nCol) As ListViewItem.ListViewSubItem
-        Dim nitem As Short
 
         With lsv
-            nitem = .Items.Count
             itm = .Items.Add(s_f(0))
 
             If rosso Then
@@ -908,7 +901,7 @@ Public Class AzioniComuniItalia
             End If
 
             For i = 1 To nCol
-                s_it(i) = itm.SubItems.Add(s_f(i))
+                itm.SubItems.Add(s_f(i))
             Next
         End With
     End Sub
@@ -1140,7 +1133,7 @@ Public Class AzioniComuniItalia
                 With QuadReticolo
                     ' Distances are measured from the municipality's own coordinates, so the
                     ' corner weights change whenever a different municipality is chosen.
-                    .p1 = pericolosità(.p1_index) : .p1 = pericolosità(.p1_index) : .p1_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p1.latitudine, .p1.longitudine)
+                    .p1 = pericolosità(.p1_index) : .p1_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p1.latitudine, .p1.longitudine)
                     .p2 = pericolosità(.p2_index) : .p2_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p2.latitudine, .p2.longitudine)
                     .p3 = pericolosità(.p3_index) : .p3_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p3.latitudine, .p3.longitudine)
                     .p4 = pericolosità(.p4_index) : .p4_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p4.latitudine, .p4.longitudine)
@@ -1232,7 +1225,7 @@ Public Class AzioniComuniItalia
                 Next
 
                 With QuadReticolo
-                    .p1 = pericolosità(.p1_index) : .p1 = pericolosità(.p1_index) : .p1_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p1.latitudine, .p1.longitudine)
+                    .p1 = pericolosità(.p1_index) : .p1_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p1.latitudine, .p1.longitudine)
                     .p2 = pericolosità(.p2_index) : .p2_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p2.latitudine, .p2.longitudine)
                     .p3 = pericolosità(.p3_index) : .p3_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p3.latitudine, .p3.longitudine)
                     .p4 = pericolosità(.p4_index) : .p4_dist = DistanzaFra2PuntiTerrestri(Latid, Longit, .p4.latitudine, .p4.longitudine)
