@@ -862,19 +862,19 @@ Public Class AzioniComuniItalia
         With Me.QuadReticolo
             ' Assigning numbers to the String array converts them to text in the current culture;
             ' only ag, Fo and Tc* get the fixed three-decimal format.
-            A(0) = 81 : A(1) = .punto.TrSLO : A(2) = Format(.punto.ag_SLO, "0.000")
+            A(0) = structPericolositàPunto.PvnSLO : A(1) = .punto.TrSLO : A(2) = Format(.punto.ag_SLO, "0.000")
             A(3) = Format(.punto.Fo_SLO, "0.000") : A(4) = Format(.punto.Tcò_SLO, "0.000")
             scrive_item_multi(lsv_parametriSisma, A, False)
 
-            A(0) = 63 : A(1) = .punto.TrSLD : A(2) = Format(.punto.ag_SLD, "0.000")
+            A(0) = structPericolositàPunto.PvnSLD : A(1) = .punto.TrSLD : A(2) = Format(.punto.ag_SLD, "0.000")
             A(3) = Format(.punto.Fo_SLD, "0.000") : A(4) = Format(.punto.Tcò_SLD, "0.000")
             scrive_item_multi(lsv_parametriSisma, A, False)
 
-            A(0) = 10 : A(1) = .punto.TrSLV : A(2) = Format(.punto.ag_SLV, "0.000")
+            A(0) = structPericolositàPunto.PvnSLV : A(1) = .punto.TrSLV : A(2) = Format(.punto.ag_SLV, "0.000")
             A(3) = Format(.punto.Fo_SLV, "0.000") : A(4) = Format(.punto.Tcò_SLV, "0.000")
             scrive_item_multi(lsv_parametriSisma, A, False)
 
-            A(0) = 5 : A(1) = .punto.TrSLC : A(2) = Format(.punto.ag_SLC, "0.000")
+            A(0) = structPericolositàPunto.PvnSLC : A(1) = .punto.TrSLC : A(2) = Format(.punto.ag_SLC, "0.000")
             A(3) = Format(.punto.Fo_SLC, "0.000") : A(4) = Format(.punto.Tcò_SLC, "0.000")
             scrive_item_multi(lsv_parametriSisma, A, False)
         End With
